@@ -36,7 +36,7 @@ Public Class Main
                                         Try
                                             pri.Kill()
                                         Catch ex As Exception
-
+                                            Exit Do
                                         End Try
                                     Next
                                     WaitNice(250)
