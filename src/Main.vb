@@ -171,8 +171,20 @@ Public Class Main
     End Sub
 
     Private Sub WC_DownloadFileCompleted(sender As Object, e As AsyncCompletedEventArgs) Handles WC.DownloadFileCompleted
+        Dim failed = e.Error IsNot Nothing OrElse e.Cancelled
 
         If DownloadFilename <> "" Then
+            If failed Then
+                File.Delete(Path.Combine(SaveDirectory, DownloadFilename))
+                Environment.Exit(1)
+            End If
+            End
+        End If
+
+        If failed Then
+            If Not automaticUpdate Then MsgBox("Update failed. Error when downloading the update file. Please restart your computer and try again." & vbCrLf & vbCrLf & e.Error?.Message, MsgBoxStyle.Exclamation)
+            CleanUp()
+            StartSedirector()
             End
         End If
 
