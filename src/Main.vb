@@ -32,9 +32,9 @@ Public Class Main
                                     'Kill seDirector if update hasn't worked
                                     sw.Stop()
                                     Dim seD = Process.GetProcessesByName("seDirector")
-                                    For Each pri In seD
+                                    For Each seDirectorProcess In seD
                                         Try
-                                            pri.Kill()
+                                            seDirectorProcess.Kill()
                                         Catch ex As Exception
                                             Exit Do
                                         End Try
@@ -100,9 +100,9 @@ Public Class Main
             If sw.Elapsed.Seconds > 10 Then
                 sw.Stop()
                 Dim seD = Process.GetProcessesByName("seDirector")
-                For Each pri In seD
+                For Each seDirectorProcess In seD
                     Try
-                        pri.Kill()
+                        seDirectorProcess.Kill()
                     Catch ex As Exception
                         If Not automaticUpdate Then MsgBox("Error killing seDirector. Update failed. Please restart your computer and try again.", MsgBoxStyle.Exclamation)
                         CleanUp()
@@ -200,8 +200,8 @@ Public Class Main
             Label_Progress.Text = Label_Description.Text
 
             Try
-                Using zipp = System.IO.Compression.ZipFile.OpenRead(UpdateFilePath)
-                    Functions.ExtractToDirectory(zipp, SaveDirectory, True)
+                Using archive = System.IO.Compression.ZipFile.OpenRead(UpdateFilePath)
+                    Functions.ExtractToDirectory(archive, SaveDirectory, True)
                 End Using
 
             Catch ex As Exception
